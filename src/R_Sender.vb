@@ -355,6 +355,8 @@ DoDelete:
             loEx.Add(ex)
             EmailEngineLogger.Log.Error(ex)
         Finally
+            ' Dispose ends the SMTP session with QUIT, so the connection is not left open for the next message.
+            If loEmail IsNot Nothing Then loEmail.Dispose()
             loEmail = Nothing
         End Try
         EmailEngineLogger.Log.Debug("End function SendMail")
