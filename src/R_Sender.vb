@@ -68,7 +68,7 @@ Public Class R_Sender
                 Exit Try
             End If
             'Confirm if there is valid_until (Expired)
-            EmailEngineLogger.Log.Debug("Check Valid Date :" & loEmailHdr.CVALID_UNTIL.Trim())
+            EmailEngineLogger.Log.Debug("Check Valid Date :" & loEmailHdr.CVALID_UNTIL?.Trim())
             ' CVALID_UNTIL and today are both compared as yyyyMMdd strings, so string order
             ' matches date order. An expired message falls through the empty branch straight to
             ' DoDelete and is removed unsent.
@@ -105,11 +105,16 @@ Public Class R_Sender
                 'set to process by this process
                 EmailEngineLogger.Log.Debug("Set Process Status and Process Date")
                 ' The row is claimed with status 01 and today's date before sending, so another
-                ' run on the same day skips it.
+                ' run on the same day skips it. A row that another run claimed since it was read
+                ' is not changed, and is skipped.
                 lcQuery = "Update GST_EMAIL_OUTBOX Set CSTATUS='01', " & _
                           "CPROCESS_DATE='{1}' " & _
-                          " where CEMAIL_ID='{0}'"
-                loDb.SqlExecNonQuery(String.Format(lcQuery, EscapeSql(pcId), Today.ToString("yyyyMMdd")), loConn, False, 0)
+                          " where CEMAIL_ID='{0}' and (CSTATUS='00' or " & _
+                          "(CSTATUS='01' and coalesce(CPROCESS_DATE,'')<>'{1}'))"
+                If loDb.SqlExecNonQuery(String.Format(lcQuery, EscapeSql(pcId), Today.ToString("yyyyMMdd")), loConn, False, 0) = 0 Then
+                    EmailEngineLogger.Log.Debug("Not Send, process by others")
+                    Exit Try
+                End If
                 'Get config
                 EmailEngineLogger.Log.Debug("Get Email Config")
                 lcQuery = "Select * from GSM_SMTP_CONFIG where CSMTP_ID={0}"
@@ -355,8 +360,9 @@ DoDelete:
             loEx.Add(ex)
             EmailEngineLogger.Log.Error(ex)
         Finally
-            ' Dispose ends the SMTP session with QUIT, so the connection is not left open for the next message.
+            ' Disposing ends the SMTP session with QUIT and releases the message's streams.
             If loEmail IsNot Nothing Then loEmail.Dispose()
+            If loMail IsNot Nothing Then loMail.Dispose()
             loEmail = Nothing
         End Try
         EmailEngineLogger.Log.Debug("End function SendMail")

@@ -1,6 +1,6 @@
 ' Stand-in for R_BackEnd.R_Db of the maker's framework, which can't be had here. It runs on SQLite
 ' (Microsoft.Data.Sqlite) in place of SQL Server; the connection string is read from the environment
-' variable R_DB_CONNECTION, for example "Data Source=outbox.db".
+' variable R_DB_CONNECTION.
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
 Imports Microsoft.Data.Sqlite
@@ -44,10 +44,12 @@ Namespace R_BackEnd
             Return loResult
         End Function
 
-        Public Sub SqlExecNonQuery(ByVal pcQuery As String, ByVal poConn As DbConnection, _
-                                   ByVal plCloseConnection As Boolean, ByVal pnTimeout As Integer)
-            Execute(pcQuery, poConn, plCloseConnection, pnTimeout, {}, Sub(loCmd) loCmd.ExecuteNonQuery())
-        End Sub
+        Public Function SqlExecNonQuery(ByVal pcQuery As String, ByVal poConn As DbConnection, _
+                                        ByVal plCloseConnection As Boolean, ByVal pnTimeout As Integer) As Integer
+            Dim lnRows As Integer
+            Execute(pcQuery, poConn, plCloseConnection, pnTimeout, {}, Sub(loCmd) lnRows = loCmd.ExecuteNonQuery())
+            Return lnRows
+        End Function
 
         Private Sub Execute(ByVal pcQuery As String, ByVal poConn As DbConnection, ByVal plCloseConnection As Boolean, _
                             ByVal pnTimeout As Integer, ByVal paValues() As Object, ByVal poRun As Action(Of DbCommand))

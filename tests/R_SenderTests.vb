@@ -6,9 +6,8 @@ Imports R_EmailEngine
 Imports Xunit
 
 ''' <summary>
-''' Each test gets a SQLite database made from the shipped schema, which R_DB_CONNECTION points at, and
-''' a netDumbster SMTP server that the config row LOCAL names. The tests share that setting, so they
-''' stay in this one class, whose tests xunit runs one at a time.
+''' Each test gets its own SQLite database and netDumbster SMTP server. R_DB_CONNECTION is shared, so
+''' the tests stay in this one class, which xunit runs one at a time.
 ''' </summary>
 Public Class R_SenderTests
     Implements IDisposable
@@ -118,6 +117,26 @@ Public Class R_SenderTests
 
         Assert.Equal("00|1|1", Scalar("select CSTATUS || '|' || LFLAG_ERROR || '|' || (CERROR_MESSAGE <> '') from GST_EMAIL_OUTBOX"))
     End Sub
+
+    <Fact>
+    Public Sub SendById_RowClaimedByAnotherRunAfterItWasRead_IsNotSent()
+        Queue("M")
+        log4net.Config.BasicConfigurator.Configure(log4net.LogManager.GetRepository(GetType(R_Sender).Assembly),
+            New OnClaim With {.Run = Sub() Exec("update GST_EMAIL_OUTBOX set CSTATUS='01', CPROCESS_DATE=@p0", Today.ToString("yyyyMMdd"))})
+
+        Call New R_Sender().R_SendById("M")
+
+        Assert.Equal(0, moSmtp.ReceivedEmailCount)
+    End Sub
+
+    ''' <summary>Runs Run once when R_Sender is about to claim a row, as another run's claim.</summary>
+    Private Class OnClaim
+        Inherits log4net.Appender.AppenderSkeleton
+        Public Run As Action
+        Protected Overrides Sub Append(ByVal poEvent As log4net.Core.LoggingEvent)
+            If poEvent.RenderedMessage.StartsWith("Set Process") Then Run?.Invoke() : Run = Nothing
+        End Sub
+    End Class
 
     ''' <summary>Queues a sendable message; paColumnValues (name, value, …) overrides or adds columns.</summary>
     Private Sub Queue(ByVal pcId As String, ByVal ParamArray paColumnValues() As Object)
