@@ -238,25 +238,25 @@ DoDelete:
     Private Sub SendMail(ByVal poEmailConfig As EmailConfigDTO, ByVal poEmailDTO As EmailDTO)
         Dim loEx As New R_Exception
         EmailEngineLogger.Log.Debug("Start function SendMail")
-        Dim loEmail As SmtpClient
+        Dim loSmtpClient As SmtpClient
         Dim loMail As MailMessage
         Dim lcStr As String
-        Dim lcStr2 As String
-        Dim lcStr3 As String
+        Dim lcCcAddress As String
+        Dim lcBccAddress As String
         Dim lcFilename As String
         Dim laStr() As String = Nothing
         Dim lnIdx As Integer
         Dim lnCnt As Integer
         Try
             EmailEngineLogger.Log.Debug("prepare email client")
-            loEmail = New SmtpClient()
-            loEmail.Host = poEmailConfig.CSMTP_SERVER.Trim()
+            loSmtpClient = New SmtpClient()
+            loSmtpClient.Host = poEmailConfig.CSMTP_SERVER.Trim()
             ' A non-numeric port throws here, and the send is recorded as failed.
-            loEmail.Port = CType(poEmailConfig.CSMTP_PORT.Trim(), Integer)
-            loEmail.Credentials = New NetworkCredential(poEmailConfig.CSMTP_CREDENTIAL_USER.Trim(), poEmailConfig.CSMTP_CREDENTIAL_PASSWORD.Trim())
+            loSmtpClient.Port = CType(poEmailConfig.CSMTP_PORT.Trim(), Integer)
+            loSmtpClient.Credentials = New NetworkCredential(poEmailConfig.CSMTP_CREDENTIAL_USER.Trim(), poEmailConfig.CSMTP_CREDENTIAL_PASSWORD.Trim())
             ' SSL is only switched on, so a false flag leaves the client default.
             If poEmailConfig.LSUPPORT_SSL = True Then
-                loEmail.EnableSsl = True
+                loSmtpClient.EnableSsl = True
             End If
             EmailEngineLogger.Log.Debug("prepare email message")
             loMail = New MailMessage()
@@ -294,8 +294,8 @@ DoDelete:
                     laStr = poEmailDTO.CEMAIL_CC.Split(","c)
                 End If
                 If laStr IsNot Nothing Then
-                    For Each lcStr2 In laStr
-                        loMail.CC.Add(lcStr2.Trim())
+                    For Each lcCcAddress In laStr
+                        loMail.CC.Add(lcCcAddress.Trim())
                     Next
                 Else
                     loMail.CC.Add(poEmailDTO.CEMAIL_CC.Trim())
@@ -311,8 +311,8 @@ DoDelete:
                     laStr = poEmailDTO.CEMAIL_BCC.Split(","c)
                 End If
                 If laStr IsNot Nothing Then
-                    For Each lcStr3 In laStr
-                        loMail.Bcc.Add(lcStr3.Trim())
+                    For Each lcBccAddress In laStr
+                        loMail.Bcc.Add(lcBccAddress.Trim())
                     Next
                 Else
                     loMail.Bcc.Add(poEmailDTO.CEMAIL_BCC.Trim())
@@ -355,15 +355,15 @@ DoDelete:
                 loMail.Attachments.Add(New Attachment(New MemoryStream(loAttachment.OFILE), lcFilename))
             Next
             EmailEngineLogger.Log.Debug("email client send")
-            loEmail.Send(loMail)
+            loSmtpClient.Send(loMail)
         Catch ex As Exception
             loEx.Add(ex)
             EmailEngineLogger.Log.Error(ex)
         Finally
             ' Disposing ends the SMTP session with QUIT and releases the message's streams.
-            If loEmail IsNot Nothing Then loEmail.Dispose()
+            If loSmtpClient IsNot Nothing Then loSmtpClient.Dispose()
             If loMail IsNot Nothing Then loMail.Dispose()
-            loEmail = Nothing
+            loSmtpClient = Nothing
         End Try
         EmailEngineLogger.Log.Debug("End function SendMail")
         loEx.ThrowExceptionIfErrors()
